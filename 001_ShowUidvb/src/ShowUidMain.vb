@@ -1,0 +1,298 @@
+Option Explicit
+
+Imports SpringProxAPI
+
+
+Partial Public Class ShowUidMain
+    Inherits System.Windows.Forms.Form
+
+    Dim ReaderActive As Boolean
+    Dim ReaderError As Boolean
+    Dim LastTagFound As String
+    Dim LastTagType As String
+
+    Public Sub New()
+        MyBase.New()
+
+        InitializeComponent()
+        ReaderActive = False
+    End Sub
+
+    <STAThread()> Public Shared Sub Main()
+        Application.Run(New ShowUidMain)
+    End Sub
+
+    Public Sub Lookup14443A()
+        Dim Result As Int16
+        Dim Index As Byte
+        Dim Rate As Byte
+        Dim Len As Int32
+        Dim ListSize As Byte
+        Dim AtqA(2) As Byte
+        Dim Sak(1) As Byte
+        Dim RespBuf(12) As Byte
+        Dim AtsBytes(32) As Byte
+        Dim Tmp As String
+
+        ListSize = 12
+        Rate = 32
+        Result = SPROX.TclA_ActivateAny(AtqA, RespBuf, ListSize, Sak)
+
+        ' -131 still shows the card, but it skips the ATS request and shows "Not T=CL".
+        If ((Result = -131) Or (Result = 0)) Then
+
+            Tmp = ""
+            For Len = 0 To ListSize - 1
+                Tmp = Tmp & String.Format("{0:X02}", RespBuf(Len))
+            Next Len
+
+            ' The display only changes when the key differs from the last card, so a card left on
+            ' the reader is not redrawn on every tick.
+            If (Tmp <> LastTagFound) Then
+                LastTagType = "A"
+                LastTagFound = Tmp
+                eStatus.Text = "ISO/IEC 14443-A card found"
+                lbSnr.Text = "UID"
+                eSnr.Text = Tmp
+                lbInfo.Text = "ATQa and SAK"
+                ' ATQA is printed with its second byte first. For example, AtqA = {&H04, &H00}
+                ' gives "ATQ=0004".
+                eInfo.Text = String.Format("ATQ={0:X02}{1:X02} SAK={2:X02}", AtqA(1), AtqA(0), Sak(0))
+                If (Result = 0) Then
+                    Result = SPROX.TclA_GetAts(Index, AtsBytes, Rate)
+                    ' A failing ATS request leaves the ATS fields as they were and does not set
+                    ' ReaderError.
+                    If (Result = 0) Then
+                        Tmp = ""
+                        For Len = 0 To Rate - 1
+                            Tmp = Tmp & String.Format("{0:X02}", AtsBytes(Len))
+                        Next Len
+                        lbAts.Text = "ATS"
+                        eAts.Text = Tmp
+                    End If
+                Else
+                    lbAts.Text = "Not T=CL"
+                    eAts.Text = ""
+                End If
+            End If
+
+        ElseIf (Result = -1) Then
+            LastTagFound = ""
+            LastTagType = ""
+        Else
+            ReaderError = True
+        End If
+    End Sub
+
+    Public Sub Lookup14443B()
+
+        Dim Result As Int16
+        Dim Slot As Byte
+        Dim SbWakeUpState As Byte
+        Dim Rate As Byte
+        Dim Len As Int32
+        Dim Pupi(11) As Byte
+        Dim AtsBytes(32) As Byte
+        Dim Tmp As String
+
+        Slot = 0
+        SbWakeUpState = 0
+        Rate = 32
+        Result = SPROX.TclB_ActivateAny(Slot, Pupi)
+
+        If ((Result = -131) Or (Result = 0)) Then
+
+            Tmp = ""
+            ' The key for a B card is built from Pupi(0) to Pupi(4).
+            For Len = 0 To 4
+                Tmp = Tmp & String.Format("{0:X02}", Pupi(Len))
+            Next Len
+            If (Tmp <> LastTagFound) Then
+                LastTagType = "B"
+                LastTagFound = Tmp
+                eStatus.Text = "ISO/IEC 14443-B card found"
+                lbSnr.Text = "PUPI"
+                eSnr.Text = Tmp
+                For Len = 4 To 11
+                    Tmp = Tmp & String.Format("{0:X02}", Pupi(Len))
+                Next Len
+                lbInfo.Text = "Full ATQb"
+                eInfo.Text = Tmp
+                If (Result = 0) Then
+                    Result = SPROX.TclB_Attrib(Pupi, SbWakeUpState, AtsBytes, Rate)
+                    If (Result = 0) Then
+                        Tmp = ""
+                        For Len = 0 To Rate - 1
+                            Tmp = Tmp & String.Format("{0:X02}", AtsBytes(Len))
+                        Next Len
+                        lbAts.Text = "ATS"
+                        eAts.Text = Tmp
+                    End If
+                Else
+                    lbAts.Text = "Not T=CL"
+                    eAts.Text = ""
+                End If
+            End If
+
+        ElseIf (Result = -1) Then
+            LastTagFound = ""
+            LastTagType = ""
+        Else
+            ReaderError = True
+        End If
+    End Sub
+
+    Public Sub FindCard()
+
+        Dim Result As Int16
+        Dim Len As Int32
+        Dim FindMode As Int32
+        Dim TagType As UInt16
+        Dim ListSize As Byte
+        Dim TagFound(12) As Byte
+        Dim Tmp As String
+        Dim NewTag As Int16
+
+        ' 255 + 255*256 = 65535, which sets every bit of the 16-bit mode.
+        FindMode = 255 + (255 * 256)
+        ListSize = 12
+        Result = SPROX.Find(Convert.ToUInt16(FindMode), TagType, TagFound, ListSize)
+
+        If (Result = 0) Then
+
+            ' This beeps on every successful Find, not only when a new card appears.
+            SPROX.ControlBuzzer(UInt16.Parse("100"))
+
+            Tmp = ""
+            ' ListSize is read after the call as the number of bytes to show.
+            For Len = 0 To ListSize - 1
+                Tmp = Tmp & String.Format("{0:X02}", TagFound(Len))
+            Next Len
+            If (Tmp <> LastTagFound) Then
+                LastTagType = "X"
+                NewTag = Convert.ToInt16(TagType)
+                If (NewTag = 1) Then
+                    eStatus.Text = "ISO/IEC 14443-A card found"
+                    lbSnr.Text = "UID"
+                    LastTagType = "A"
+                ElseIf (NewTag = 2) Then
+                    eStatus.Text = "ISO/IEC 14443-B card found"
+                    lbSnr.Text = "PUPI"
+                    LastTagType = "B"
+                ElseIf (NewTag = 128) Then
+                    eStatus.Text = "Calypso card found (Innovatron)"
+                    lbSnr.Text = "SNR"
+                ElseIf (NewTag = 4) Then
+                    eStatus.Text = "ISO/IEC 15693 card found"
+                    lbSnr.Text = "UID"
+                ElseIf (NewTag = 8) Then
+                    eStatus.Text = "NXP ICODE-1 card found"
+                    lbSnr.Text = "SNR"
+                ElseIf (NewTag = 64) Then
+                    eStatus.Text = "ASK CTS256B/CTS512B card found"
+                    lbSnr.Text = "SNR"
+                ElseIf (NewTag = 32) Then
+                    eStatus.Text = "S.T. MicroElectronics card found"
+                    lbSnr.Text = "UID"
+                ElseIf (NewTag = 16) Then
+                    eStatus.Text = "Inside Contactless card found"
+                    lbSnr.Text = "SNR"
+                End If
+                ' For A and B, the Lookup routine runs its own activation and sets LastTagFound
+                ' from its own data.
+                If (LastTagType = "A") Then
+                    Lookup14443A()
+                ElseIf (LastTagType = "B") Then
+                    Lookup14443B()
+                Else
+                    LastTagFound = Tmp
+                    eSnr.Text = Tmp
+                End If
+            End If
+
+        ElseIf (Result = -1) Then
+            LastTagFound = ""
+            LastTagType = ""
+        Else
+            ReaderError = True
+        End If
+    End Sub
+
+    Public Sub Polling()
+
+        ' The RF field is on only while FindCard runs.
+        SPROX.ControlRF(1)
+        If (Not LastTagFound = "") Then
+            SPROX.ControlLed(1, 0)
+        End If
+
+        'Find card
+        FindCard()
+
+        SPROX.ControlRF(0)
+
+        If (LastTagFound = "") Then
+            SPROX.ControlLed(0, 0)
+            lbSnr.Visible = False
+            eSnr.Visible = False
+            lbInfo.Visible = False
+            eInfo.Visible = False
+            lbAts.Visible = False
+            eAts.Visible = False
+            eStatus.Text = "No card on the reader"
+        Else
+            SPROX.ControlLed(0, 1)
+            lbSnr.Visible = True
+            eSnr.Visible = True
+            ' Only A and B cards fill the info and ATS fields.
+            If ((LastTagType = "A") Or (LastTagType = "B")) Then
+                lbInfo.Visible = True
+                eInfo.Visible = True
+                lbAts.Visible = True
+                eAts.Visible = True
+            Else
+                lbInfo.Visible = False
+                eInfo.Visible = False
+                lbAts.Visible = False
+                eAts.Visible = False
+            End If
+        End If
+    End Sub
+
+    Private Sub tmrWork_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrWork.Tick
+        Dim ReaderResult As Int16
+
+        ' Stopping the timer for the whole tick keeps a slow reader call from overlapping the next
+        ' tick. It is turned back on at the end.
+        tmrWork.Enabled = False
+        ' Cleared on every tick. The Find and Lookup routines set it for any result other than
+        ' success or -1, and -131 also counts as success in the Lookup routines.
+        ReaderError = False
+
+        ' A failed open leaves ReaderActive False, so the next tick tries again.
+        If (Not ReaderActive) Then
+            ReaderResult = SPROX.ReaderOpen("")
+            If (ReaderResult = 0) Then
+                ReaderActive = True
+            End If
+        Else
+            Polling()
+        End If
+
+        ' Any reader error closes the reader, and the next tick reopens it.
+        If ReaderError Then
+            ReaderActive = False
+            SPROX.ReaderClose()
+        End If
+
+        ' Poll every 100 ms while no card is seen, and every 1000 ms once one is present.
+        If (LastTagFound = "") Then
+            tmrWork.Interval = 100
+        Else
+            tmrWork.Interval = 1000
+        End If
+        tmrWork.Enabled = True
+
+    End Sub
+
+End Class
