@@ -67,20 +67,20 @@ namespace SproxTool
 
 			// btnOpenClose
 			this.btnOpenClose.Location = new System.Drawing.Point(3, 31);
-			this.btnOpenClose.Size = new System.Drawing.Size(52, 20);
+			this.btnOpenClose.Size = new System.Drawing.Size(52, 22);
 			this.btnOpenClose.Text = "Open";
 			this.btnOpenClose.Click += new System.EventHandler(this.btnOpenClose_Click);
 
 			// btnPauseResume
 			this.btnPauseResume.Enabled = false;
 			this.btnPauseResume.Location = new System.Drawing.Point(59, 31);
-			this.btnPauseResume.Size = new System.Drawing.Size(52, 20);
+			this.btnPauseResume.Size = new System.Drawing.Size(52, 22);
 			this.btnPauseResume.Text = "Pause";
 			this.btnPauseResume.Click += new System.EventHandler(this.btnPauseResume_Click);
 
 			// btnInfos
 			this.btnInfos.Location = new System.Drawing.Point(115, 31);
-			this.btnInfos.Size = new System.Drawing.Size(52, 20);
+			this.btnInfos.Size = new System.Drawing.Size(52, 22);
 			this.btnInfos.Text = "Infos";
 			this.btnInfos.Click += new System.EventHandler(this.btnInfos_Click);
 
@@ -92,7 +92,7 @@ namespace SproxTool
 
 			// btnClear
 			this.btnClear.Location = new System.Drawing.Point(171, 31);
-			this.btnClear.Size = new System.Drawing.Size(60, 20);
+			this.btnClear.Size = new System.Drawing.Size(60, 22);
 			this.btnClear.Text = "Clear";
 			this.btnClear.Click += new System.EventHandler(this.btnClear_Click);
 
