@@ -113,7 +113,7 @@ Partial Public Class ShowUidMain
                 eStatus.Text = "ISO/IEC 14443-B card found"
                 lbSnr.Text = "PUPI"
                 eSnr.Text = Tmp
-                For Len = 4 To 11
+                For Len = 5 To 11
                     Tmp = Tmp & String.Format("{0:X02}", Pupi(Len))
                 Next Len
                 lbInfo.Text = "Full ATQb"
