@@ -60,8 +60,7 @@ Partial Public Class ShowUidMain
                 eInfo.Text = String.Format("ATQ={0:X02}{1:X02} SAK={2:X02}", AtqA(1), AtqA(0), Sak(0))
                 If (Result = 0) Then
                     Result = SPROX.TclA_GetAts(Index, AtsBytes, Rate)
-                    ' A failing ATS request leaves the ATS fields as they were and does not set
-                    ' ReaderError.
+                    ' A failing ATS request empties the ATS field and does not set ReaderError.
                     If (Result = 0) Then
                         Tmp = ""
                         For Len = 0 To Rate - 1
@@ -69,6 +68,9 @@ Partial Public Class ShowUidMain
                         Next Len
                         lbAts.Text = "ATS"
                         eAts.Text = Tmp
+                    Else
+                        lbAts.Text = "ATS"
+                        eAts.Text = ""
                     End If
                 Else
                     lbAts.Text = "Not T=CL"
@@ -127,6 +129,9 @@ Partial Public Class ShowUidMain
                         Next Len
                         lbAts.Text = "ATS"
                         eAts.Text = Tmp
+                    Else
+                        lbAts.Text = "ATS"
+                        eAts.Text = ""
                     End If
                 Else
                     lbAts.Text = "Not T=CL"
