@@ -316,10 +316,10 @@ namespace SproxTool
 
 		private void tmrWork_Tick(object sender, System.EventArgs e) {
 			short rc;
-			byte[] PUPI = new byte[2];
+			byte[] ATQA = new byte[2];
 			byte[] INFO = new byte[5+6];
 			byte[] UID = new byte[12];
-			byte[] ATQA = new byte[1];
+			byte[] SAK = new byte[1];
 			byte[] ATS = new byte[32];
 			byte len;
 
@@ -333,10 +333,8 @@ namespace SproxTool
 					rc = SpringProxAPI.SPROX.B_SelectIdle(0x00, INFO);
 					if (rc == 0) {
 						// All 11 INFO bytes are printed whatever the card returned.
-						String sHex = this.ToHex(INFO, 11);
-
 						this.Dialog("Type B card :", 0);
-						this.Dialog(sHex, 0);
+						this.Dialog(this.ToHex(INFO, 11), 0);
 
 						if (this.cbTCL.Checked) {
 							// Bit 0 of INFO[9] selects between T=CL activation and a plain halt,
@@ -359,19 +357,19 @@ namespace SproxTool
 					}
 
 					// Error (card NONE is fine), show
-					if ((rc != 0) && (rc != (short)(-1)))
+					if ((rc != 0) && (rc != -1))
 						this.Dialog(null, rc);
 
 					// Polling card A
 					len = (byte)UID.Length;
-					rc = SpringProxAPI.SPROX.A_SelectIdle(PUPI, UID, ref len, ATQA);
+					rc = SpringProxAPI.SPROX.A_SelectIdle(ATQA, UID, ref len, SAK);
 					if (rc == 0) {
 						this.Dialog("Type A card :", 0);
-						// PUPI is printed in reverse byte order, so {0x12, 0x34} shows as "3412".
-						this.Dialog(this.ToHex(UID, len) + " " + this.ToHex(PUPI, 2, true) +  " " + this.ToHex(ATQA, 1), 0);
+						// ATQA is printed in reverse byte order, so {0x04, 0x00} shows as "0004".
+						this.Dialog(this.ToHex(UID, len) + " " + this.ToHex(ATQA, 2, true) +  " " + this.ToHex(SAK, 1), 0);
 
 						// If T=CL is here and wished we need to request ATS to see if CPU
-						if (this.cbTCL.Checked && ((ATQA[0] & 0x20) != 0)) {
+						if (this.cbTCL.Checked && ((SAK[0] & 0x20) != 0)) {
 							// len is reused, so it is reset here to the ATS capacity (32) before
 							// the call overwrites it with the ATS length.
 							len = (byte)ATS.Length;
@@ -389,7 +387,7 @@ namespace SproxTool
 					}
 
 					// Error (card NONE is fine), show
-					if ((rc != 0) && (rc != (short)(-1)))
+					if ((rc != 0) && (rc != -1))
 						this.Dialog(null, rc);
 				}
 
