@@ -24,8 +24,8 @@ Partial Public Class ShowUidMain
 
     Public Sub Lookup14443A()
         Dim Result As Int16
-        Dim Index As Byte
-        Dim Rate As Byte
+        Dim Cid As Byte
+        Dim AtsLen As Byte
         Dim Len As Int32
         Dim ListSize As Byte
         Dim AtqA(2) As Byte
@@ -35,7 +35,7 @@ Partial Public Class ShowUidMain
         Dim Tmp As String
 
         ListSize = 12
-        Rate = 32
+        AtsLen = 32
         Result = SPROX.TclA_ActivateAny(AtqA, RespBuf, ListSize, Sak)
 
         ' -131 still shows the card, but it skips the ATS request and shows "Not T=CL".
@@ -59,11 +59,11 @@ Partial Public Class ShowUidMain
                 ' gives "ATQ=0004".
                 eInfo.Text = String.Format("ATQ={0:X02}{1:X02} SAK={2:X02}", AtqA(1), AtqA(0), Sak(0))
                 If (Result = 0) Then
-                    Result = SPROX.TclA_GetAts(Index, AtsBytes, Rate)
+                    Result = SPROX.TclA_GetAts(Cid, AtsBytes, AtsLen)
                     ' A failing ATS request empties the ATS field and does not set ReaderError.
                     If (Result = 0) Then
                         Tmp = ""
-                        For Len = 0 To Rate - 1
+                        For Len = 0 To AtsLen - 1
                             Tmp = Tmp & String.Format("{0:X02}", AtsBytes(Len))
                         Next Len
                         lbAts.Text = "ATS"
@@ -91,23 +91,23 @@ Partial Public Class ShowUidMain
         Dim Result As Int16
         Dim Slot As Byte
         Dim SbWakeUpState As Byte
-        Dim Rate As Byte
+        Dim AtsLen As Byte
         Dim Len As Int32
-        Dim Pupi(11) As Byte
+        Dim Atqb(11) As Byte
         Dim AtsBytes(32) As Byte
         Dim Tmp As String
 
         Slot = 0
         SbWakeUpState = 0
-        Rate = 32
-        Result = SPROX.TclB_ActivateAny(Slot, Pupi)
+        AtsLen = 32
+        Result = SPROX.TclB_ActivateAny(Slot, Atqb)
 
         If ((Result = -131) Or (Result = 0)) Then
 
             Tmp = ""
-            ' The key for a B card is built from Pupi(0) to Pupi(4).
+            ' The key for a B card is built from Atqb(0) to Atqb(4).
             For Len = 0 To 4
-                Tmp = Tmp & String.Format("{0:X02}", Pupi(Len))
+                Tmp = Tmp & String.Format("{0:X02}", Atqb(Len))
             Next Len
             If (Tmp <> LastTagFound) Then
                 LastTagType = "B"
@@ -116,15 +116,15 @@ Partial Public Class ShowUidMain
                 lbSnr.Text = "PUPI"
                 eSnr.Text = Tmp
                 For Len = 5 To 11
-                    Tmp = Tmp & String.Format("{0:X02}", Pupi(Len))
+                    Tmp = Tmp & String.Format("{0:X02}", Atqb(Len))
                 Next Len
                 lbInfo.Text = "Full ATQb"
                 eInfo.Text = Tmp
                 If (Result = 0) Then
-                    Result = SPROX.TclB_Attrib(Pupi, SbWakeUpState, AtsBytes, Rate)
+                    Result = SPROX.TclB_Attrib(Atqb, SbWakeUpState, AtsBytes, AtsLen)
                     If (Result = 0) Then
                         Tmp = ""
-                        For Len = 0 To Rate - 1
+                        For Len = 0 To AtsLen - 1
                             Tmp = Tmp & String.Format("{0:X02}", AtsBytes(Len))
                         Next Len
                         lbAts.Text = "ATS"
