@@ -151,22 +151,21 @@ Partial Public Class ShowUidMain
 
         Dim Result As Int16
         Dim Len As Int32
-        Dim FindMode As Int32
+        Dim FindMode As UInt16
         Dim TagType As UInt16
         Dim ListSize As Byte
         Dim TagFound(12) As Byte
         Dim Tmp As String
-        Dim NewTag As Int16
 
         ' 255 + 255*256 = 65535, which sets every bit of the 16-bit mode.
         FindMode = 255 + (255 * 256)
         ListSize = 12
-        Result = SPROX.Find(Convert.ToUInt16(FindMode), TagType, TagFound, ListSize)
+        Result = SPROX.Find(FindMode, TagType, TagFound, ListSize)
 
         If (Result = 0) Then
 
             ' This beeps on every successful Find, not only when a new card appears.
-            SPROX.ControlBuzzer(UInt16.Parse("100"))
+            SPROX.ControlBuzzer(100)
 
             Tmp = ""
             ' ListSize is read after the call as the number of bytes to show.
@@ -175,31 +174,30 @@ Partial Public Class ShowUidMain
             Next Len
             If (Tmp <> LastTagFound) Then
                 LastTagType = "X"
-                NewTag = Convert.ToInt16(TagType)
-                If (NewTag = 1) Then
+                If (TagType = 1) Then
                     eStatus.Text = "ISO/IEC 14443-A card found"
                     lbSnr.Text = "UID"
                     LastTagType = "A"
-                ElseIf (NewTag = 2) Then
+                ElseIf (TagType = 2) Then
                     eStatus.Text = "ISO/IEC 14443-B card found"
                     lbSnr.Text = "PUPI"
                     LastTagType = "B"
-                ElseIf (NewTag = 128) Then
+                ElseIf (TagType = 128) Then
                     eStatus.Text = "Calypso card found (Innovatron)"
                     lbSnr.Text = "SNR"
-                ElseIf (NewTag = 4) Then
+                ElseIf (TagType = 4) Then
                     eStatus.Text = "ISO/IEC 15693 card found"
                     lbSnr.Text = "UID"
-                ElseIf (NewTag = 8) Then
+                ElseIf (TagType = 8) Then
                     eStatus.Text = "NXP ICODE-1 card found"
                     lbSnr.Text = "SNR"
-                ElseIf (NewTag = 64) Then
+                ElseIf (TagType = 64) Then
                     eStatus.Text = "ASK CTS256B/CTS512B card found"
                     lbSnr.Text = "SNR"
-                ElseIf (NewTag = 32) Then
+                ElseIf (TagType = 32) Then
                     eStatus.Text = "S.T. MicroElectronics card found"
                     lbSnr.Text = "UID"
-                ElseIf (NewTag = 16) Then
+                ElseIf (TagType = 16) Then
                     eStatus.Text = "Inside Contactless card found"
                     lbSnr.Text = "SNR"
                 End If
